@@ -83,8 +83,9 @@ Module modGeneral
         File.WriteAllLines(ConfigFile(), oLines)
     End Sub
 
+    ''' <summary>The folder that holds the running telveNix.exe.</summary>
     Public Function getAppPath() As String
-        Return Path.GetDirectoryName(Application.ExecutablePath)
+        Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
     End Function
 
     Public Sub StartNewApp(ByVal sExe As String, ByVal sArguments As String, ByVal bNormalWindow As Boolean, ByVal bWaitForExit As Boolean)
