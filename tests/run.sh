@@ -23,6 +23,7 @@ mkdir -p "$DATA/ftp/surrey" "$DATA/Daldarix/Desktop Data/Queries"
 /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p "$FTPPORT" -w -d "$DATA/ftp" -u telvenix -P telvenix > "$DATA/ftp.log" 2>&1 &
 FTPPID=$!
 trap 'kill $FTPPID' EXIT
+sleep 1; kill -0 $FTPPID  # the FTP server is up (its port was free)
 
 cat > "$DATA/Daldarix/Desktop Data/telveNix.cfg" <<CFG
 EXTERNALDATA=Driver={PostgreSQL Unicode};Server=127.0.0.1;Port=5432;Database=telvenix;Uid=telvenix;Pwd=telvenix
