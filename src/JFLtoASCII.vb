@@ -16,9 +16,10 @@ Public Class JFLtoASCII
             For Each sLine As String In File.ReadAllLines(sJFL)
                 Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
                 If sClass = "" OrElse (sOnlyClass <> "" AndAlso sClass <> sOnlyClass) Then Continue For
-                oRecords.Add(JObject.Parse(sLine))
-                For Each sField As String In ExtractJSONFieldNames(sLine)
-                    If Not sField.StartsWith("_") AndAlso Not oFields.Contains(sField) Then oFields.Add(sField)
+                Dim oRecord As JObject = JObject.Parse(sLine)
+                oRecords.Add(oRecord)
+                For Each oProperty As JProperty In oRecord.Properties()
+                    If Not oProperty.Name.StartsWith("_") AndAlso Not oFields.Contains(oProperty.Name) Then oFields.Add(oProperty.Name)
                 Next
             Next
 
