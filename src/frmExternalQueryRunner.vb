@@ -55,18 +55,19 @@ Public Class frmExternalQueryRunner
 
     Private Function UnZipFile(ByVal sZIP As String) As Boolean
         Try
-            Dim zip As New Ionic.Zip.ZipFile(sZIP)
-            Dim sBase As String = Path.GetFullPath(Path.GetDirectoryName(sZIP))
-            If Not sBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then sBase &= Path.DirectorySeparatorChar
-            For Each oEntry As Ionic.Zip.ZipEntry In zip
-                Dim sTarget As String = Path.GetFullPath(Path.Combine(sBase, oEntry.FileName))
-                ' Any entry that would land outside the zip's own folder rejects the whole
-                ' archive, and nothing is extracted. The trailing separator added above stops a
-                ' sibling folder with the same prefix, such as "LiveView2", from passing this
-                ' test.
-                If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Return False
-            Next
-            zip.ExtractAll(Path.GetDirectoryName(sZIP), Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
+            Using zip As New Ionic.Zip.ZipFile(sZIP)
+                Dim sBase As String = Path.GetFullPath(Path.GetDirectoryName(sZIP))
+                If Not sBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then sBase &= Path.DirectorySeparatorChar
+                For Each oEntry As Ionic.Zip.ZipEntry In zip
+                    Dim sTarget As String = Path.GetFullPath(Path.Combine(sBase, oEntry.FileName))
+                    ' Any entry that would land outside the zip's own folder rejects the whole
+                    ' archive, and nothing is extracted. The trailing separator added above stops a
+                    ' sibling folder with the same prefix, such as "LiveView2", from passing this
+                    ' test.
+                    If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Return False
+                Next
+                zip.ExtractAll(Path.GetDirectoryName(sZIP), Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
+            End Using
         Catch
             Return False
         End Try
@@ -283,6 +284,7 @@ Public Class frmExternalQueryRunner
         'Moves the downloaded files to the desktop directories and converts them if nexessary
         sDownloadFolder = Path.GetDirectoryName(GetMyMappingDeskTopFolder()) & "\LiveViewDownload"
         sViewFolder = GetMyDaldarixDesktopDataFolder() & "\LiveView"
+        Directory.CreateDirectory(sViewFolder)
 
         ' This folder always exists here, because RunQueryScriptRecieve creates it before this is
         ' called.

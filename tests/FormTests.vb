@@ -87,6 +87,7 @@ Public Class FormTests
 
     <Fact>
     Public Sub RetrieveWritesCSV()
+        Directory.Delete(sLiveView, True)
         MakeZip(sServer & "ExternalQuery.ZIP", "ExternalQuery.JFL", 2)
         Assert.Equal("Procedure Complete", Run("Retrieve", "surrey"))
         Assert.True(File.Exists(sDownload & "ExternalQuery.ZIP"))
